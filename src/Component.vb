@@ -221,7 +221,7 @@ Partial Public Class Component
 
             ' The LATITUDE and LONGITUDE cells come back as Object and are converted implicitly to
             ' the Double parameters of distance.
-            objResult.a = _
+            objResult.Distance = _
             distance(DS_From.Tables(0).Rows(0)("LATITUDE"), DS_From.Tables(0).Rows(0)("LONGITUDE"), _
             DS_To.Tables(0).Rows(0)("LATITUDE"), DS_To.Tables(0).Rows(0)("LONGITUDE"), strUnit)
 
@@ -313,7 +313,7 @@ Partial Public Class Component
             End If
 
             ' The validated strings are converted implicitly to Double at this call.
-            objResult.a = distance(dblLatitudeFrom, dblLongitudeFrom, dblLatitudeTo, dblLongitudeTo, strUnit)
+            objResult.Distance = distance(dblLatitudeFrom, dblLongitudeFrom, dblLatitudeTo, dblLongitudeTo, strUnit)
 
             Return objResult
         Catch ex As Exception
@@ -460,6 +460,44 @@ Partial Public Class Component
             End If
             DT_Result = Nothing
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Copies each row of the first table into the result's parallel arrays. REGION is set first
+    ''' because its setter sizes every array; database nulls become 0 or "" through DBNull.
+    ''' </summary>
+    Private Function WriteResult(ByVal DS_GeoDataSource As DataSet) As LookupClass.GeoDataSource
+        Dim objResult As New LookupClass.GeoDataSource
+        Dim oRow As DataRow
+        Dim i As Integer
+
+        For i = 0 To DS_GeoDataSource.Tables(0).Rows.Count - 1
+            oRow = DS_GeoDataSource.Tables(0).Rows(i)
+            objResult(i) = DBNull(oRow("REGION"), True)
+            objResult.SUB_REGION(i) = DBNull(oRow("SUB_REGION"))
+            objResult.UFI(i) = DBNull(oRow("UFI"), True)
+            objResult.UNI(i) = DBNull(oRow("UNI"), True)
+            objResult.DSG(i) = DBNull(oRow("DSG"))
+            objResult.CC_FIPS(i) = DBNull(oRow("CC_FIPS"))
+            objResult.CC_ISO(i) = DBNull(oRow("CC_ISO"))
+            objResult.FULL_NAME(i) = DBNull(oRow("FULL_NAME"))
+            objResult.FULL_NAME_ND(i) = DBNull(oRow("FULL_NAME_ND"))
+            objResult.SORT_NAME(i) = DBNull(oRow("SORT_NAME"))
+            objResult.ADM1_CODE(i) = DBNull(oRow("ADM1_CODE"))
+            objResult.ADM1_FULL_NAME(i) = DBNull(oRow("ADM1_FULL_NAME"))
+            objResult.ADM1_FULL_NAME_ND(i) = DBNull(oRow("ADM1_FULL_NAME_ND"))
+            objResult.ADM2_CODE(i) = DBNull(oRow("ADM2_CODE"))
+            objResult.ADM2_FULL_NAME(i) = DBNull(oRow("ADM2_FULL_NAME"))
+            objResult.ADM2_FULL_NAME_ND(i) = DBNull(oRow("ADM2_FULL_NAME_ND"))
+            objResult.LATITUDE(i) = DBNull(oRow("LATITUDE"), True)
+            objResult.LONGITUDE(i) = DBNull(oRow("LONGITUDE"), True)
+            objResult.DMS_LATITUDE(i) = DBNull(oRow("DMS_LATITUDE"), True)
+            objResult.DMS_LONGITUDE(i) = DBNull(oRow("DMS_LONGITUDE"), True)
+            objResult.UTM(i) = DBNull(oRow("UTM"))
+            objResult.JOG(i) = DBNull(oRow("JOG"))
+        Next
+
+        Return objResult
     End Function
 #End Region
 
