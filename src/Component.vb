@@ -665,14 +665,14 @@ Partial Public Class Component
                         ' Each probe is a single-row query. A success fixes the table name, and a
                         ' "table doesn't exist" failure moves on to the next edition down.
                         Try
-                            strSQL = "SELECT REGION FROM GEODATASOURCE_CITIES_GOLD1 LIMIT 1"
+                            strSQL = "SELECT REGION FROM GEODATASOURCE_CITIES_GOLD LIMIT 1"
                             ExecuteDataTable(strSQL, strGeoDataSourceConnMySql)
                             strTableName = "GEODATASOURCE_CITIES_GOLD"
                         Catch ex As Exception
                             ' Only an error whose message contains the "doesn't exist" text for
                             ' that table leads to the next probe. Any other failure, such as a bad
                             ' login, is returned as the error message as it stands.
-                            If ex.Message.IndexOf("'geodatasource.geodatasource_cities_gold1' doesn't exist") = -1 Then
+                            If ex.Message.IndexOf("'geodatasource.geodatasource_cities_gold' doesn't exist") = -1 Then
                                 Return ex.Message
                             Else
                                 Try
