@@ -84,18 +84,17 @@ Partial Public Class Component
             ' be delayed.
             If CheckLicenseKey() = False Then If GetRandomNumber(1, 10) = 1 Then System.Threading.Thread.Sleep(5000)
 
-            If strCityName = "" Then
+            If Trim(strCityName) = "" Then
                 objResult.ErrMsg = "City cannot not be empty."
                 Return objResult
             End If
-            If strCountry = "" Then
+            If Trim(strCountry) = "" Then
                 objResult.ErrMsg = "Country cannot not be empty."
                 Return objResult
             End If
 
-            ' Both values are trimmed only here. The emptiness checks above test the untrimmed
-            ' strings, so a city of "  " passes them and is sent to the query as an empty string;
-            ' QueryData then drops the city condition entirely.
+            ' The emptiness checks above test the trimmed strings, so a city or country of "  " is
+            ' rejected there rather than reaching QueryData as an empty string that drops its filter.
             DS_GeoDataSource = QueryData(strCityName.Trim, strCountry.Trim, True)
             objResult = WriteResult(DS_GeoDataSource)
 
@@ -128,11 +127,11 @@ Partial Public Class Component
 
             If CheckLicenseKey() = False Then If GetRandomNumber(1, 10) = 1 Then System.Threading.Thread.Sleep(5000)
 
-            If strCityName = "" Then
+            If Trim(strCityName) = "" Then
                 objResult.ErrMsg = "City cannot not be empty."
                 Return objResult
             End If
-            If strCountry = "" Then
+            If Trim(strCountry) = "" Then
                 objResult.ErrMsg = "Country cannot not be empty."
                 Return objResult
             End If
@@ -182,8 +181,7 @@ Partial Public Class Component
                 Return objResult
             End If
 
-            ' These checks use the trimmed values, but QueryData below receives the names exactly
-            ' as passed, including any surrounding spaces.
+            ' These checks use the trimmed values, and QueryData below receives them trimmed too.
             If strCityNameFrom.Trim = "" Then
                 objResult.ErrMsg = "City Name from cannot be empty."
                 Return objResult
@@ -204,8 +202,8 @@ Partial Public Class Component
             ' WildCut False builds an equality test on FULL_NAME_ND, and a limit of 1 adds TOP 1
             ' or LIMIT 1, so each side yields at most one row. Which duplicate-named city is
             ' chosen depends on the order the database returns rows in.
-            DS_From = QueryData(strCityNameFrom, strCountryFrom, False, 1)
-            DS_To = QueryData(strCityNameTo, strCountryTo, False, 1)
+            DS_From = QueryData(strCityNameFrom.Trim, strCountryFrom.Trim, False, 1)
+            DS_To = QueryData(strCityNameTo.Trim, strCountryTo.Trim, False, 1)
 
             ' Both lookups have already run at this point, so a missing "from" city is reported
             ' even when the "to" city is also missing.
@@ -351,8 +349,9 @@ Partial Public Class Component
         theta = lon1 - lon2
         dist = Math.Sin(deg2rad(lat1)) * Math.Sin(deg2rad(lat2)) + Math.Cos(deg2rad(lat1)) * Math.Cos(deg2rad(lat2)) * Math.Cos(deg2rad(theta))
         ' Acos returns the central angle in radians, in the range 0 to pi, so the result runs from
-        ' 0 up to half the Earth's circumference.
-        dist = Math.Acos(dist)
+        ' 0 up to half the Earth's circumference. Rounding can push the cosine just past 1 or -1,
+        ' where Acos gives NaN, so it is held to that range first.
+        dist = Math.Acos(Math.Max(-1, Math.Min(1, dist)))
         dist = rad2deg(dist)
         ' Multiplying by 60 turns degrees of arc into nautical miles, and 1.1515 turns those into
         ' statute miles. Miles are therefore the default unit.
@@ -655,6 +654,9 @@ Partial Public Class Component
                         End If
                         If strGeoDataSourceConnAccess.IndexOf("GEODATASOURCE-CITIES-GOLD") > 1 Then
                             strTableName = "GEODATASOURCE_CITIES_GOLD"
+                        End If
+                        If strTableName = "" Then
+                            Return "GEODATASOURCE_CITIES_BASIC, GEODATASOURCE_CITIES_PREMIUM or GEODATASOURCE_CITIES_GOLD not found."
                         End If
                     End If
                 Case "mysql"

@@ -46,6 +46,7 @@ Public Class ComponentTests
 
         Assert.Equal("", objResult.ErrMsg)
         Assert.Equal(111.19, objResult.Distance, 0.01)
+        Assert.Equal(0, New Component().DistanceByLatLong("2.5", "10", "2.5", "10").Distance)
     End Sub
 
     <Fact>
