@@ -167,9 +167,6 @@ Partial Public Class Component
         Dim DS_From As DataSet
         Dim DS_To As DataSet
 
-        Dim dblResult As Double
-        Dim strErrMsg As String = ""
-
         Try
             objResult.ErrMsg = CheckWebConfig()
             If objResult.ErrMsg <> "" Then Return objResult
@@ -236,8 +233,6 @@ Partial Public Class Component
                 DS_To.Dispose()
             End If
             DS_To = Nothing
-
-            dblResult = Nothing
             objResult = Nothing
         End Try
     End Function
@@ -253,12 +248,7 @@ Partial Public Class Component
     ByVal dblLatitudeTo As Object, ByVal dblLongitudeTo As Object, _
     Optional ByVal strUnit As Char = "K"c) As LookupClass.Distance
         Dim objResult As New LookupClass.Distance
-        Dim DS_From As DataSet
-        Dim DS_To As DataSet
-
-        Dim dblResult As Double
         Dim check_number As Match
-        Dim strErrMsg As String = ""
 
         Try
             objResult.ErrMsg = CheckWebConfig()
@@ -318,16 +308,6 @@ Partial Public Class Component
             objResult.ErrMsg = ex.Message
             Return objResult
         Finally
-            If Not (DS_From Is Nothing) Then
-                DS_From.Dispose()
-            End If
-            DS_From = Nothing
-            If Not (DS_To Is Nothing) Then
-                DS_To.Dispose()
-            End If
-            DS_To = Nothing
-
-            dblResult = Nothing
             objResult = Nothing
         End Try
     End Function
