@@ -1,6 +1,6 @@
 ' Looks up rows in a licensed city database and works out great-circle distances between cities or
 ' coordinate pairs. Each public method first calls CheckWebConfig, which checks the configured
-' connection type and connection string and stores the edition's table name in the shared field
+' connection type and connection string and stores the edition's table name in the field
 ' strTableName. QueryData builds parameterised SQL against that table, and ExecuteDataTable runs
 ' it through ODBC (Access, MySQL) or SqlClient (SQL Server) according to the same connection type.
 ' Query and QueryDataSet do wildcard city searches, while DistanceByCity fetches one exact-match
@@ -196,7 +196,7 @@ Partial Public Class Component
                 Return objResult
             End If
 
-            ' WildCut False builds an equality test on FULL_NAME_ND, and a limit of 1 adds TOP 1
+            ' WildCard False builds an equality test on FULL_NAME_ND, and a limit of 1 adds TOP 1
             ' or LIMIT 1, so each side yields at most one row. Which duplicate-named city is
             ' chosen depends on the order the database returns rows in.
             DS_From = QueryData(strCityNameFrom.Trim, strCountryFrom.Trim, False, 1)
@@ -356,7 +356,7 @@ Partial Public Class Component
 #End Region
 
 #Region "Query Data"
-    Private Function QueryData(ByVal strCityName As String, ByVal strCountry As String, Optional ByVal WildCut As Boolean = True, Optional ByVal intLimit As Integer = 0) As DataSet
+    Private Function QueryData(ByVal strCityName As String, ByVal strCountry As String, Optional ByVal WildCard As Boolean = True, Optional ByVal intLimit As Integer = 0) As DataSet
         Dim DS_GeoDataSource As New DataSet
         Dim DT_Result As DataTable
         Dim oParams As New List(Of KeyValuePair(Of String, String))
@@ -390,7 +390,7 @@ Partial Public Class Component
                 ' whatever combination is present.
                 strSQL += " WHERE 1 = 1 "
                 If strCityName <> "" Then
-                    If WildCut = True Then
+                    If WildCard = True Then
                         strSQL += " AND FULL_NAME_ND LIKE " & strCityParam
                     Else
                         strSQL += " AND FULL_NAME_ND = " & strCityParam
